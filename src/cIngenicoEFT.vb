@@ -346,6 +346,7 @@ Public Class cIngenicoEFT
         Public PROTOCOL_BEGIN_DATA_TLV As Byte = 7
         Public DO_PRINTREQUEST_TAG As Integer = 4
         Public PROTOCOL_VERSION As Integer = 256
+        Public TERMINAL_ADDRESS As String = "1.1.1.2"
         Private m_bMonitorPPPRunning As Boolean = False
         Private m_objPPPMonitorThread As Thread = Nothing
 
@@ -526,13 +527,13 @@ Public Class cIngenicoEFT
                 bFoundSerialModem = False
             End If
             If bFoundSerialModem = False Then
-                If objMonitorConnection.PingOK("1.1.1.2", 4) = False Then
+                If objMonitorConnection.PingOK(TERMINAL_ADDRESS, 4) = False Then
                     If objMonitorConnection.DeviceExists("SAGEM Telium", "SAGEM MONETEL") > 0 Then
                         objMonitorConnection.StopService()
                         objMonitorConnection.RefreshCOMDevice("SAGEM Telium")
                         objMonitorConnection.StartService()
                         For iCount = 1 To 12
-                            If objMonitorConnection.PingOK("1.1.1.2", 1) = True Then
+                            If objMonitorConnection.PingOK(TERMINAL_ADDRESS, 1) = True Then
                                 Exit For
                             Else
                                 Thread.Sleep(1000)
@@ -556,14 +557,14 @@ Public Class cIngenicoEFT
                 bFoundSerialModem = False
             End If
             Do While m_bMonitorPPPRunning = True
-                If objMonitorConnection.PingOK("1.1.1.2", 4) = False Then
+                If objMonitorConnection.PingOK(TERMINAL_ADDRESS, 4) = False Then
                     If bFoundSerialModem = False Then
                         If objMonitorConnection.DeviceExists("SAGEM Telium", "SAGEM MONETEL") > 0 Then
                             objMonitorConnection.StopService()
                             objMonitorConnection.RefreshCOMDevice("SAGEM Telium")
                             objMonitorConnection.StartService()
                             For iCount = 1 To 12
-                                If objMonitorConnection.PingOK("1.1.1.2", 1) = True Then
+                                If objMonitorConnection.PingOK(TERMINAL_ADDRESS, 1) = True Then
                                     Exit For
                                 Else
                                     Thread.Sleep(1000)
@@ -673,7 +674,7 @@ Public Class cIngenicoEFT
                                             Case 31 'Dbl Height
                                                 objPrintLine.m_bDblHeight = True
                                             Case 97 'justify
-                                                If bFirstChar = 1 Then
+                                                If bSecondChar = 1 Then
                                                     objPrintLine.m_eJustify = cPrintOutPut.enumjustify.eRight
                                                 Else
                                                     objPrintLine.m_eJustify = cPrintOutPut.enumjustify.eCentre
@@ -845,6 +846,9 @@ Public Class cIngenicoEFT
         Dim objResult As New cIngenicoEFTResult
         objResult.m_eResult = cIngenicoEFT.eNumIngenicoResult.eOK
         Dim szBuf As String = String.Empty
+        Dim objECR As New ECRUtilATL.ECRUtil
+        szBuf = objECR.EnableReceiptPrinting()
+        objResult = DiagRequest(szBuf)
         Return objResult
     End Function
 
@@ -860,6 +864,9 @@ Public Class cIngenicoEFT
         If iYear > 2000 Then
             iYear = iYear - 2000
         End If
+        Dim objECR As New ECRUtilATL.ECRUtil
+        Dim dtNow As DateTime = DateTime.Now
+        szBuf = objECR.SendDateTime(iYear, dtNow.Month, dtNow.Day, dtNow.Hour, dtNow.Minute, dtNow.Second, iInPacketStatus)
 
         If iDiagResult <> -1 Then
             Try
@@ -916,6 +923,7 @@ Public Class cIngenicoEFT
     Private Function DoTransaction() As cIngenicoEFTResult
         Dim objResult As New cIngenicoEFTResult
         Dim eInterpretedResult As eNumCallResult
+        Dim objECR As New ECRUtilATL.ECRUtil
 
         Select Case m_eTransType
             Case eNumTransType.eSale, eNumTransType.eRefund
@@ -931,6 +939,27 @@ Public Class cIngenicoEFT
             m_lSeqNo = 1
         End If
 
+        With objResult
+            eInterpretedResult = objECR.DoTransaction(iTemp, m_eTransType, m_lSeqNo, .AcquirerMerchantIDOut, _
+                .MerchantAddress1Out, .MerchantAddress2Out, .MerchantNameOut, .AcquirerResponseCodeOut, _
+                .AuthorizationCodeOut, .CardSchemeNameOut, .CurrencyOut, .DateTimeOut, .EntryMethodOut, _
+                .ExpiryDateOut, .GemsReceiptIDOut, .MessageNumberOut, .PANOut, .ReceiptNumberOut, _
+                .ReferenceOut, .TransactionStatusOut)
+        End With
+        objResult.m_eNumCallResult = eInterpretedResult
+        If eInterpretedResult = eNumCallResult.eOK Then
+            objResult.TotalValue = m_dValue
+            objResult.TransactionStatusOut = StatusText(objResult.TransactionStatusOut)
+            If objResult.TransactionStatusOut = StatusText(eNumTransStatus.eAuthorized) Then
+                objResult.m_eResult = eNumIngenicoResult.eOK
+            Else
+                objResult.m_eResult = eNumIngenicoResult.eError
+                objResult.ErrorText = objResult.TransactionStatusOut
+            End If
+        Else
+            objResult.m_eResult = eNumIngenicoResult.eError
+            objResult.ErrorText = DiagResultText(eInterpretedResult)
+        End If
         Return objResult
 
     End Function
@@ -939,6 +968,9 @@ Public Class cIngenicoEFT
     Public Function GetStatus() As cIngenicoStatusResult
         Dim objIngenicoResult As New cIngenicoEFTResult
         Dim objStatusResult As New cIngenicoStatusResult
+        Dim objECR As New ECRUtilATL.ECRUtil
+        objIngenicoResult = DiagRequest(objECR.GetStatus())
+        objStatusResult.Status = objIngenicoResult.ErrorText
         Return objStatusResult
     End Function
 
