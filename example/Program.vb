@@ -23,7 +23,6 @@ Module Program
         m_objPrintServer.CheckPPP()
 
         Dim objEFT As New cIngenicoEFT
-
         Dim objDateTime As cIngenicoEFTResult = objEFT.SendDateTime()
         Console.WriteLine("Date and time: " & objDateTime.m_eResult.ToString & " " & objDateTime.ErrorText)
         Console.WriteLine("Status: " & objEFT.GetStatus().Status)
