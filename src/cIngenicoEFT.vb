@@ -422,14 +422,14 @@ Public Class cIngenicoEFT
 
             If avail < PROTOCOL_HEADER_SIZE Then
                 'preserve the whole message received so far in the buffer
-                Return bRespData
+                Return sourceBuf
             End If
 
             iMessageSize = ParseHeader(sourceBuf)
 
             If ((avail <> PROTOCOL_BEGIN_DATA_TLV + iMessageSize)) Then
 
-                Return bRespData
+                Return sourceBuf
             End If
 
             ' Currently there is only one TLV in a Ingenico Print message so we expect just one TLV to come in. The user needs to 
@@ -437,10 +437,10 @@ Public Class cIngenicoEFT
             If sourceBuf(PROTOCOL_HEADER_SIZE) = DO_PRINTREQUEST_TAG Then
                 ' ONe TLV should exist, So if length of message is reported as less than a TLV, there is a problem
                 If iMessageSize < PROTOCOL_TLV_TAG_SIZE + PROTOCOL_TLV_LENGTH_SIZE Then
-                    Return bRespData
+                    Return sourceBuf
                 End If
             Else
-                Return bRespData
+                Return sourceBuf
             End If
             iPosn = PROTOCOL_BEGIN_DATA_TLV
             bLastCharHeader = iMessageSize
@@ -451,7 +451,7 @@ Public Class cIngenicoEFT
                 iPosn += PROTOCOL_TLV_LENGTH_SIZE
                 bLastCharHeader -= (PROTOCOL_TLV_TAG_SIZE + PROTOCOL_TLV_LENGTH_SIZE)
 
-                If bLength.ToString <> "0" Then
+                If BitConverter.ToInt16(bLength, 0) <> 0 Then
                     Array.Copy(sourceBuf, iPosn, bRespData, 0, avail - iPosn)
                 End If
                 Exit Do
@@ -502,12 +502,15 @@ Public Class cIngenicoEFT
 
         Public Function StartMonitorPPP() As Boolean
             m_bMonitorPPPRunning = True
-            If m_objPPPMonitorThread Is Nothing Then
+            If m_objPPPMonitorThread Is Nothing OrElse m_objPPPMonitorThread.IsAlive = False Then
                 m_objPPPMonitorThread = New Thread(AddressOf MonitorPPP)
                 m_objPPPMonitorThread.Name = "Ingenico_MonitorPPP"
             End If
             Try
-                m_objPPPMonitorThread.Start()
+                'a watch that is still running goes on, as m_bMonitorPPPRunning is set again
+                If m_objPPPMonitorThread.IsAlive = False Then
+                    m_objPPPMonitorThread.Start()
+                End If
                 StartMonitorPPP = True
             Catch ex As Exception
                 Return False
@@ -622,124 +625,129 @@ Public Class cIngenicoEFT
                     'Wait for data upto 3 seconds for input
                     WaitForData(3)
 
-                    If m_objCurrentClient.Available > 0 Then
-                        iBytesAvail = m_objCurrentClient.Available
-                        iBufferPosn = 0
-                        iOutBufferPosn = 0
+                    Try
+                        If m_objCurrentClient.Available > 0 Then
+                            iBytesAvail = m_objCurrentClient.Available
+                            iBufferPosn = 0
+                            iOutBufferPosn = 0
 
-                        ReDim bBuffer(0 To iBytesAvail - 1)
-                        ReDim bOutBuffer(0 To iBytesAvail - 1)
+                            ReDim bBuffer(0 To iBytesAvail - 1)
+                            ReDim bOutBuffer(0 To iBytesAvail - 1)
 
-                        m_objCurrentClient.Client.Receive(bBuffer, bBuffer.Length, SocketFlags.None)
+                            m_objCurrentClient.Client.Receive(bBuffer, bBuffer.Length, SocketFlags.None)
 
-                        'just adjusting message for fixing protocol version problem in CCV 7.03 on 09/26/2006
-                        Try
-                            bBuffer = TLVFieldUnpack(bBuffer, iBytesAvail)
-                        Catch ex As Exception
-                            iBytesAvail = 0
-                        End Try
+                            'just adjusting message for fixing protocol version problem in CCV 7.03 on 09/26/2006
+                            Try
+                                bBuffer = TLVFieldUnpack(bBuffer, iBytesAvail)
+                            Catch ex As Exception
+                                iBytesAvail = 0
+                            End Try
 
-                        Dim objPrintLine As New cPrintOutPut
-                        Do While iBufferPosn < iBytesAvail
-                            If bBuffer(iBufferPosn) = 10 Then
-                                If iOutBufferPosn <> 0 Then
-                                    Exit Do
-                                Else
-                                    bOutBuffer(iOutBufferPosn) = CByte(Asc(" "c))
-                                    Exit Do
-                                End If
-                            ElseIf bBuffer(iBufferPosn) >= 14 AndAlso bBuffer(iBufferPosn) <= 31 Then
-                                Select Case bBuffer(iBufferPosn)
-                                    Case 14
-                                        objPrintLine.m_bDblWidth = True
-                                    Case 18
-                                        objPrintLine.m_bDblWidth = True
-                                        objPrintLine.m_bDblHeight = True
-                                    Case 27
-                                        If bBuffer.Length > (iBufferPosn + 1) Then
-                                            bFirstChar = bBuffer(iBufferPosn + 1)
-                                        Else
-                                            bFirstChar = 0
-                                        End If
-                                        If bBuffer.Length > (iBufferPosn + 2) Then
-                                            bSecondChar = bBuffer(iBufferPosn + 2)
-                                        Else
-                                            bSecondChar = 0
-                                        End If
+                            Dim objPrintLine As New cPrintOutPut
+                            Do While iBufferPosn < iBytesAvail
+                                If bBuffer(iBufferPosn) = 10 Then
+                                    If iOutBufferPosn <> 0 Then
+                                        Exit Do
+                                    Else
+                                        bOutBuffer(iOutBufferPosn) = CByte(Asc(" "c))
+                                        Exit Do
+                                    End If
+                                ElseIf bBuffer(iBufferPosn) >= 14 AndAlso bBuffer(iBufferPosn) <= 31 Then
+                                    Select Case bBuffer(iBufferPosn)
+                                        Case 14
+                                            objPrintLine.m_bDblWidth = True
+                                        Case 18
+                                            objPrintLine.m_bDblWidth = True
+                                            objPrintLine.m_bDblHeight = True
+                                        Case 27
+                                            If bBuffer.Length > (iBufferPosn + 1) Then
+                                                bFirstChar = bBuffer(iBufferPosn + 1)
+                                            Else
+                                                bFirstChar = 0
+                                            End If
+                                            If bBuffer.Length > (iBufferPosn + 2) Then
+                                                bSecondChar = bBuffer(iBufferPosn + 2)
+                                            Else
+                                                bSecondChar = 0
+                                            End If
 
-                                        iBufferPosn += 1
-                                        Select Case bFirstChar
-                                            Case 84  'Bold
-                                                objPrintLine.m_bBold = True
-                                            Case 31 'Dbl Height
-                                                objPrintLine.m_bDblHeight = True
-                                            Case 97 'justify
-                                                If bSecondChar = 1 Then
-                                                    objPrintLine.m_eJustify = cPrintOutPut.enumjustify.eRight
-                                                Else
-                                                    objPrintLine.m_eJustify = cPrintOutPut.enumjustify.eCentre
-                                                End If
-                                            Case 15
-
-                                        End Select
-                                        If bSecondChar = 49 Then
                                             iBufferPosn += 1
-                                        End If
+                                            Select Case bFirstChar
+                                                Case 84  'Bold
+                                                    objPrintLine.m_bBold = True
+                                                Case 31 'Dbl Height
+                                                    objPrintLine.m_bDblHeight = True
+                                                Case 97 'justify
+                                                    If bSecondChar = 1 Then
+                                                        objPrintLine.m_eJustify = cPrintOutPut.enumjustify.eRight
+                                                    Else
+                                                        objPrintLine.m_eJustify = cPrintOutPut.enumjustify.eCentre
+                                                    End If
+                                                Case 15
 
-                                End Select
-                                iBufferPosn += 1
-                            Else
-                                bOutBuffer(iOutBufferPosn) = bBuffer(iBufferPosn)
-                                iOutBufferPosn += 1
-                                iBufferPosn += 1
-                            End If
-                        Loop
-                        Try
-                            objPrintLine.m_szText = System.Text.Encoding.Default.GetString(bOutBuffer)
-                        Catch
-                            objPrintLine.m_szText = String.Empty
-                        End Try
-                        objPrintLine.m_szText = ReplaceNonPrintableCharacters(objPrintLine.m_szText, " "c)
-                        objPrintLine.m_szText = Trim(objPrintLine.m_szText)
-                        m_arrPrintLines.Add(objPrintLine)
-                        iMessageNo += 1
-                        Dim AckBytes As Byte()
-                        ReDim AckBytes(0 To 15)
+                                            End Select
+                                            If bSecondChar = 49 Then
+                                                iBufferPosn += 1
+                                            End If
 
-                        AckBytes(iHeaderChars) = 9
-                        iHeaderChars += 1
-                        AckBytes(iHeaderChars) = 0
-                        iHeaderChars += 1
+                                    End Select
+                                    iBufferPosn += 1
+                                Else
+                                    bOutBuffer(iOutBufferPosn) = bBuffer(iBufferPosn)
+                                    iOutBufferPosn += 1
+                                    iBufferPosn += 1
+                                End If
+                            Loop
+                            Try
+                                objPrintLine.m_szText = System.Text.Encoding.Default.GetString(bOutBuffer)
+                            Catch
+                                objPrintLine.m_szText = String.Empty
+                            End Try
+                            objPrintLine.m_szText = ReplaceNonPrintableCharacters(objPrintLine.m_szText, " "c)
+                            objPrintLine.m_szText = Trim(objPrintLine.m_szText)
+                            m_arrPrintLines.Add(objPrintLine)
+                            iMessageNo += 1
+                            Dim AckBytes As Byte()
+                            ReDim AckBytes(0 To 15)
 
-                        AckBytes(iHeaderChars) = 0
-                        iHeaderChars += 1
-                        AckBytes(iHeaderChars) = 0
-                        iHeaderChars += 1
-
-                        AckBytes(iHeaderChars) = 0
-                        iHeaderChars += 1
-                        AckBytes(iHeaderChars) = 1
-                        iHeaderChars += 1
-
-                        If m_objCurrentClient.Client.Send(AckBytes, iHeaderChars, SocketFlags.None) = iHeaderChars Then
-                            AckBytes(iHeaderChars) = 6
-                            iHeaderChars += 1
-                            AckBytes(iHeaderChars) = 4
+                            AckBytes(iHeaderChars) = 9
                             iHeaderChars += 1
                             AckBytes(iHeaderChars) = 0
                             iHeaderChars += 1
-                            AckBytes(iHeaderChars) = 5
+
+                            AckBytes(iHeaderChars) = 0
                             iHeaderChars += 1
-                            Array.Copy(BitConverter.GetBytes(iMessageNo), 0, AckBytes, iHeaderChars, 4)
-                            iHeaderChars += 4
+                            AckBytes(iHeaderChars) = 0
+                            iHeaderChars += 1
+
+                            AckBytes(iHeaderChars) = 0
+                            iHeaderChars += 1
                             AckBytes(iHeaderChars) = 1
                             iHeaderChars += 1
-                            m_objCurrentClient.Client.Send(AckBytes, 6, iHeaderChars - 6, SocketFlags.None)
+
+                            If m_objCurrentClient.Client.Send(AckBytes, iHeaderChars, SocketFlags.None) = iHeaderChars Then
+                                AckBytes(iHeaderChars) = 6
+                                iHeaderChars += 1
+                                AckBytes(iHeaderChars) = 4
+                                iHeaderChars += 1
+                                AckBytes(iHeaderChars) = 0
+                                iHeaderChars += 1
+                                AckBytes(iHeaderChars) = 5
+                                iHeaderChars += 1
+                                Array.Copy(BitConverter.GetBytes(iMessageNo), 0, AckBytes, iHeaderChars, 4)
+                                iHeaderChars += 4
+                                AckBytes(iHeaderChars) = 1
+                                iHeaderChars += 1
+                                m_objCurrentClient.Client.Send(AckBytes, 6, iHeaderChars - 6, SocketFlags.None)
+                            End If
+
+                            iHeaderChars = 0
+
                         End If
-
+                    Catch ex As Exception
+                        'the terminal dropped the connection: the next acknowledgement starts afresh
                         iHeaderChars = 0
-
-                    End If
+                    End Try
 
                 End If
                 If m_objCurrentClient Is Nothing = False Then
@@ -897,6 +905,7 @@ Public Class cIngenicoEFT
 
     Private Function DoTransactionThreaded() As cIngenicoEFTResult
         m_bDoTransactionThreadRunning = True
+        m_objThreadResult = New cIngenicoEFTResult
         Dim m_DoTransactionThread As New Thread(AddressOf DoTransactionThreadedProc)
         m_DoTransactionThread.Start()
         Do While m_DoTransactionThread.IsAlive = True
@@ -917,7 +926,12 @@ Public Class cIngenicoEFT
     End Function
 
     Private Sub DoTransactionThreadedProc()
-        m_objThreadResult = DoTransaction()
+        Try
+            m_objThreadResult = DoTransaction()
+        Catch ex As Exception
+            m_objThreadResult.m_eResult = eNumIngenicoResult.eError
+            m_objThreadResult.ErrorText = ex.Message
+        End Try
     End Sub
 
     Private Function DoTransaction() As cIngenicoEFTResult

@@ -1,3 +1,5 @@
+Imports System.Net.Sockets
+Imports System.Threading
 Imports Xunit
 Imports IngenicoEFT.cIngenicoEFT
 
@@ -44,6 +46,25 @@ Public Class cIngenicoEFTTests
         Assert.Equal(eNumIngenicoResult.eOK, objResult.m_eResult)
         Assert.Equal("Authorized", objResult.TransactionStatusOut)
         Assert.Equal("07", objResult.ReferenceOut)
+    End Sub
+
+    <Fact>
+    Public Sub CloseAnswersAHungThreadedRequestOnItsOwn()
+        Dim objEFT As New cIngenicoEFT
+        Dim objFirst As cIngenicoEFTResult = objEFT.IngenicoEFTRequestThreaded(eNumIngenicoEFTOperation.eTransaction, 2.5D, 7, False, False)
+        'a print server that takes the receipt and never acknowledges it holds the terminal
+        Dim objListener As New TcpListener(Net.IPAddress.Loopback, 5187)
+        objListener.Start()
+        Try
+            Dim objHung As Task(Of cIngenicoEFTResult) = Task.Run(Function() objEFT.IngenicoEFTRequestThreaded(eNumIngenicoEFTOperation.eTransaction, 3D, 8, False, True))
+            Thread.Sleep(1000)
+            objEFT.Close()
+            Assert.Equal(eNumIngenicoResult.eError, objHung.Result.m_eResult)
+            Assert.NotSame(objFirst, objHung.Result)
+        Finally
+            objListener.Stop()
+        End Try
+        Assert.Equal(eNumIngenicoResult.eOK, objFirst.m_eResult)
     End Sub
 
     <Fact>

@@ -30,15 +30,19 @@ Public Class cPrintServerTests
         Dim bLine As Byte() = Text.Encoding.Latin1.GetBytes(szLine)
         Dim objMessage As New MemoryStream
         Dim objWriter As New BinaryWriter(objMessage)
-        Dim bAck(0 To 14) As Byte
         objWriter.Write(4 + bLine.Length)
         objWriter.Write(CShort(256))
         objWriter.Write(CByte(4))
         objWriter.Write(CShort(0))
         objWriter.Write(CShort(bLine.Length))
         objWriter.Write(bLine)
+        Return SendPrintMessage(objMessage.ToArray)
+    End Function
+
+    Private Shared Function SendPrintMessage(ByVal bMessage As Byte()) As Byte()
+        Dim bAck(0 To 14) As Byte
         Using objClient As New TcpClient("127.0.0.1", 5187)
-            objClient.Client.Send(objMessage.ToArray)
+            objClient.Client.Send(bMessage)
             objClient.ReceiveTimeout = 5000
             objClient.GetStream.ReadExactly(bAck, 0, bAck.Length)
         End Using
@@ -78,6 +82,30 @@ Public Class cPrintServerTests
     End Sub
 
     <Fact>
+    Public Sub PrintServerOutlivesAResetAndKeepsLinesWithoutAHeader()
+        Dim objCatcher As New cPrintCatcher
+        Assert.False(objCatcher.m_objServer.StartServer().m_bError)
+        Try
+            'a terminal that drops the connection at once, before the acknowledgement
+            For iCount As Integer = 1 To 3
+                Using objClient As New TcpClient("127.0.0.1", 5187)
+                    objClient.LingerState = New LingerOption(True, 0)
+                    objClient.Client.Send(Text.Encoding.Latin1.GetBytes("DROPPED" & vbLf))
+                End Using
+                Thread.Sleep(100)
+            Next
+            'a line sent with no protocol header is printed as it came
+            SendPrintMessage(Text.Encoding.Latin1.GetBytes("PLAIN LINE" & vbLf))
+            Assert.True(objCatcher.WaitForPrint())
+        Finally
+            objCatcher.m_objServer.StopServer()
+        End Try
+
+        Dim objLast As cPrintOutPut = objCatcher.m_arrLines(objCatcher.m_arrLines.Count - 1)
+        Assert.Equal("PLAIN LINE", objLast.m_szText)
+    End Sub
+
+    <Fact>
     Public Sub PPPWatchPingsTheTerminalAddress()
         Dim objMonitorConnection As New cMonitorConnection
         Assert.True(objMonitorConnection.PingOK("127.0.0.1", 1))
@@ -89,7 +117,11 @@ Public Class cPrintServerTests
         objServer.TERMINAL_ADDRESS = "127.0.0.1"
         objServer.CheckPPP()
         Assert.True(objServer.StartMonitorPPP())
+        'the watch starts again while it runs and after it has stopped
+        Assert.True(objServer.StartMonitorPPP())
+        objServer.StopMonitorPPP()
         Thread.Sleep(1000)
+        Assert.True(objServer.StartMonitorPPP())
         objServer.StopMonitorPPP()
     End Sub
 
