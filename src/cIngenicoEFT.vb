@@ -330,8 +330,8 @@ Public Class cIngenicoEFT
         End Class
 #End Region
 
-        Private m_objPrintThread1 As Thread = Nothing
-        Private m_objConnectionThread1 As Thread = Nothing
+        Private m_objPrintThread As Thread = Nothing
+        Private m_objConnectionThread As Thread = Nothing
         Private m_bThreadRunning As Boolean = False
         Private m_arrPrintLines As New ArrayList
         Private m_objServerSocket As TcpListener
@@ -360,7 +360,7 @@ Public Class cIngenicoEFT
         Public Function StartServer() As cStartServerResult
 
             Dim objResult As New cStartServerResult
-            If m_objPrintThread1 Is Nothing Then
+            If m_objPrintThread Is Nothing Then
                 Try
                     m_objServerSocket = New TcpListener(System.Net.IPAddress.Any, 5187)
                     m_objServerSocket.Start(10)
@@ -371,9 +371,9 @@ Public Class cIngenicoEFT
                     m_objServerSocket = Nothing
                     Return objResult
                 End Try
-                m_objPrintThread1 = New Thread(AddressOf PrintThread)
-                m_objPrintThread1.Name = "Ingenico Print Thread"
-                m_objPrintThread1.Start()
+                m_objPrintThread = New Thread(AddressOf PrintThread)
+                m_objPrintThread.Name = "Ingenico Print Thread"
+                m_objPrintThread.Start()
                 objResult.m_bError = False
                 objResult.m_szError = String.Empty
                 Return objResult
@@ -391,22 +391,22 @@ Public Class cIngenicoEFT
             Dim iPosn As Integer = 0
             Dim iMessageSize As Integer = 0
             Dim iProtocolVersion As Int16 = 0
-            Dim bByteArray As Byte()
-            Dim bByteArray1 As Byte()
-            bByteArray = New Byte(0 To PROTOCOL_MESSAGE_SIZE - 1) {}   '0 to PROTOCOL_MESSAGE_SIZE-1
-            bByteArray1 = New Byte(0 To PROTOCOL_VERSION_SIZE - 1) {}  '0 to PROTOCOL_VERSION_SIZE-1
+            Dim bMessageSize As Byte()
+            Dim bProtocolVersion As Byte()
+            bMessageSize = New Byte(0 To PROTOCOL_MESSAGE_SIZE - 1) {}   '0 to PROTOCOL_MESSAGE_SIZE-1
+            bProtocolVersion = New Byte(0 To PROTOCOL_VERSION_SIZE - 1) {}  '0 to PROTOCOL_VERSION_SIZE-1
 
-            Array.Copy(Data, bByteArray, PROTOCOL_MESSAGE_SIZE)
+            Array.Copy(Data, bMessageSize, PROTOCOL_MESSAGE_SIZE)
             iPosn += PROTOCOL_MESSAGE_SIZE
-            Array.Copy(Data, iPosn, bByteArray1, 0, PROTOCOL_VERSION_SIZE)
+            Array.Copy(Data, iPosn, bProtocolVersion, 0, PROTOCOL_VERSION_SIZE)
 
-            iProtocolVersion = BitConverter.ToInt16(bByteArray1, 0)
+            iProtocolVersion = BitConverter.ToInt16(bProtocolVersion, 0)
             If iProtocolVersion > PROTOCOL_VERSION Then
                 'wrong PED protocol version 
                 Return -1
             Else
                 'it's PED protocol version -- process it
-                iMessageSize = BitConverter.ToInt32(bByteArray, 0)
+                iMessageSize = BitConverter.ToInt32(bMessageSize, 0)
                 Return iMessageSize
             End If
         End Function
@@ -416,7 +416,7 @@ Public Class cIngenicoEFT
             Dim iMessageSize As Integer
             Dim bTag(0 To 1) As Byte, bLength(0 To 1) As Byte
             Dim bRespData As Byte()
-            Dim bLastCharHeader As Integer
+            Dim iBytesLeft As Integer
 
             ReDim bRespData(0 To avail - 1)
 
@@ -443,13 +443,13 @@ Public Class cIngenicoEFT
                 Return sourceBuf
             End If
             iPosn = PROTOCOL_BEGIN_DATA_TLV
-            bLastCharHeader = iMessageSize
-            Do While bLastCharHeader >= PROTOCOL_TLV_TAG_SIZE + PROTOCOL_TLV_LENGTH_SIZE
+            iBytesLeft = iMessageSize
+            Do While iBytesLeft >= PROTOCOL_TLV_TAG_SIZE + PROTOCOL_TLV_LENGTH_SIZE
                 Array.Copy(sourceBuf, iPosn, bTag, 0, PROTOCOL_TLV_TAG_SIZE)
                 iPosn += PROTOCOL_TLV_TAG_SIZE
                 Array.Copy(sourceBuf, iPosn, bLength, 0, PROTOCOL_TLV_LENGTH_SIZE)
                 iPosn += PROTOCOL_TLV_LENGTH_SIZE
-                bLastCharHeader -= (PROTOCOL_TLV_TAG_SIZE + PROTOCOL_TLV_LENGTH_SIZE)
+                iBytesLeft -= (PROTOCOL_TLV_TAG_SIZE + PROTOCOL_TLV_LENGTH_SIZE)
 
                 If BitConverter.ToInt16(bLength, 0) <> 0 Then
                     Array.Copy(sourceBuf, iPosn, bRespData, 0, avail - iPosn)
@@ -761,7 +761,7 @@ Public Class cIngenicoEFT
 
         Public Sub StopServer()
 
-            If m_objPrintThread1 Is Nothing = False Then
+            If m_objPrintThread Is Nothing = False Then
 
                 If m_objCurrentClient Is Nothing = False Then
                     m_objCurrentClient.Close()
@@ -771,8 +771,8 @@ Public Class cIngenicoEFT
                 End If
                 m_bThreadRunning = False
                 Thread.Sleep(200)
-                ThreadAbort(m_objPrintThread1)
-                m_objPrintThread1 = Nothing
+                ThreadAbort(m_objPrintThread)
+                m_objPrintThread = Nothing
             End If
 
         End Sub
@@ -906,9 +906,9 @@ Public Class cIngenicoEFT
     Private Function DoTransactionThreaded() As cIngenicoEFTResult
         m_bDoTransactionThreadRunning = True
         m_objThreadResult = New cIngenicoEFTResult
-        Dim m_DoTransactionThread As New Thread(AddressOf DoTransactionThreadedProc)
-        m_DoTransactionThread.Start()
-        Do While m_DoTransactionThread.IsAlive = True
+        Dim objDoTransactionThread As New Thread(AddressOf DoTransactionThreadedProc)
+        objDoTransactionThread.Start()
+        Do While objDoTransactionThread.IsAlive = True
             'check if need to kill thread
             If m_bDoTransactionThreadRunning = False Then
                 Exit Do
@@ -916,7 +916,7 @@ Public Class cIngenicoEFT
             Thread.Sleep(500)
         Loop
 
-        If m_DoTransactionThread.IsAlive = True Then
+        If objDoTransactionThread.IsAlive = True Then
             'Thread is hung
             m_objThreadResult.m_eResult = cIngenicoEFT.eNumIngenicoResult.eError
         End If
@@ -943,7 +943,7 @@ Public Class cIngenicoEFT
             Case eNumTransType.eSale, eNumTransType.eRefund
         End Select
 
-        Dim iTemp As Long = CLng(m_dValue * 100)
+        Dim lAmount As Long = CLng(m_dValue * 100)
 
 
         If m_lSeqNo > 99 Then
@@ -954,7 +954,7 @@ Public Class cIngenicoEFT
         End If
 
         With objResult
-            eInterpretedResult = objECR.DoTransaction(iTemp, m_eTransType, m_lSeqNo, .AcquirerMerchantIDOut, _
+            eInterpretedResult = objECR.DoTransaction(lAmount, m_eTransType, m_lSeqNo, .AcquirerMerchantIDOut, _
                 .MerchantAddress1Out, .MerchantAddress2Out, .MerchantNameOut, .AcquirerResponseCodeOut, _
                 .AuthorizationCodeOut, .CardSchemeNameOut, .CurrencyOut, .DateTimeOut, .EntryMethodOut, _
                 .ExpiryDateOut, .GemsReceiptIDOut, .MessageNumberOut, .PANOut, .ReceiptNumberOut, _
