@@ -753,7 +753,6 @@ Public Class cIngenicoEFT
                 If m_objCurrentClient Is Nothing = False Then
                     m_objCurrentClient.Close()
                 End If
-                Continue Do
             Loop
 
 
@@ -1020,7 +1019,7 @@ Public Class cIngenicoEFT
     End Function
 
 
-    Private ReadOnly Property DiagResultText(ByVal eDiagResult As eNumCallResult) As Object
+    Private ReadOnly Property DiagResultText(ByVal eDiagResult As eNumCallResult) As String
         Get
             Dim szResult As String = String.Empty
             Select Case eDiagResult
@@ -1108,7 +1107,6 @@ Public Class cIngenicoEFT
                     m_eTransType = eNumTransType.eSale
                 End If
 
-                Dim szReturn As String
                 Try
                     objResult = DoTransactionThreaded()
                 Catch ex As Exception
@@ -1158,7 +1156,6 @@ Public Class cIngenicoEFT
                     m_eTransType = eNumTransType.eSale
                 End If
 
-                Dim szReturn As String
                 Try
                     objResult = DoTransaction()
                 Catch ex As Exception
