@@ -738,7 +738,7 @@ Public Class cIngenicoEFT
                                 iHeaderChars += 4
                                 AckBytes(iHeaderChars) = 1
                                 iHeaderChars += 1
-                                m_objCurrentClient.Client.Send(AckBytes, 6, iHeaderChars - 6, SocketFlags.None)
+                                m_objCurrentClient.Client.Send(AckBytes, PROTOCOL_HEADER_SIZE, iHeaderChars - PROTOCOL_HEADER_SIZE, SocketFlags.None)
                             End If
 
                             iHeaderChars = 0
