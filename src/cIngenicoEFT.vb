@@ -866,13 +866,13 @@ Public Class cIngenicoEFT
         Dim iInPacketStatus As Int16
         Dim szBuf As String = String.Empty
         Dim iYear As Integer
+        Dim dtNow As DateTime = DateTime.Now
 
-        iYear = DateTime.Now.Year
+        iYear = dtNow.Year
         If iYear > 2000 Then
             iYear = iYear - 2000
         End If
         Dim objECR As New ECRUtilATL.ECRUtil
-        Dim dtNow As DateTime = DateTime.Now
         szBuf = objECR.SendDateTime(iYear, dtNow.Month, dtNow.Day, dtNow.Hour, dtNow.Minute, dtNow.Second, iInPacketStatus)
 
         If iDiagResult <> -1 Then
